@@ -473,66 +473,68 @@ Public Class Form1
         addReport("Sending Display File: " + filePath)
 
 
-        Dim file As System.IO.StreamReader
-        file = New System.IO.StreamReader(filePath)
-        Dim fileRecord As String
+        Using file As New System.IO.StreamReader(filePath)
+            Dim fileRecord As String
 
 
-        Me.Cursor = Cursors.WaitCursor
+            Me.Cursor = Cursors.WaitCursor
 
-        response = False
-        ' Lines up to and including the display break marker are skipped. Records then run until
-        ' the images break marker.
-        While response = False
-            fileRecord = file.ReadLine
+            response = False
+            ' Lines up to and including the display break marker are skipped. Records then run
+            ' until the images break marker.
+            While response = False
+                fileRecord = file.ReadLine
 
-            If fileRecord = "-- Display Break --" Then
-                response = True
-            End If
-        End While
+                ' At the end of the file ReadLine gives Nothing, which fails the records loop below.
+                If fileRecord = "-- Display Break --" Or fileRecord Is Nothing Then
+                    response = True
+                End If
+            End While
 
-        ProgressTimer.Enabled = True
+            ProgressTimer.Enabled = True
 
-        myResult = True
-        response = False
-        While response = False
-            fileRecord = file.ReadLine
-            If fileRecord <> "-- Images Break --" Then
-                ' The whole decoded record, whatever fields it holds, becomes the program-flash
-                ' payload, so its length is bound by the txLength limit in sendCommand.
-                convertIntelData(fileRecord)
-                For i As Integer = 0 To intelDataLength - 1
-                    dataToEcu(i) = intelData(i)
-                Next
-                dataToEcuLength = intelDataLength
-                myResult = sendCommand(BOOT_COMMAND_DISPLAY_PROGRAM_FLASH)
-            Else
-                response = True
-                myResult = True
-            End If
+            myResult = True
+            response = False
+            While response = False
+                fileRecord = file.ReadLine
+                If fileRecord Is Nothing Then
+                    myResult = False
+                ElseIf fileRecord <> "-- Images Break --" Then
+                    ' The whole decoded record, whatever fields it holds, becomes the program-flash
+                    ' payload, so its length is bound by the txLength limit in sendCommand.
+                    convertIntelData(fileRecord)
+                    For i As Integer = 0 To intelDataLength - 1
+                        dataToEcu(i) = intelData(i)
+                    Next
+                    dataToEcuLength = intelDataLength
+                    myResult = sendCommand(BOOT_COMMAND_DISPLAY_PROGRAM_FLASH)
+                Else
+                    response = True
+                    myResult = True
+                End If
 
-            ' stopTaskFlag is set by stopTask. Checking it after each record lets an error end the
-            ' loop, and the flag is cleared below when that happens.
-            If myResult = False Or stopTaskFlag = True Then
-                response = True
-            End If
-        End While
+                ' stopTaskFlag is set by stopTask. Checking it after each record lets an error end
+                ' the loop, and the flag is cleared below when that happens.
+                If myResult = False Or stopTaskFlag = True Then
+                    response = True
+                End If
+            End While
 
-        ProgressTimer.Enabled = False
+            ProgressTimer.Enabled = False
 
-        Me.Cursor = Cursors.Default
-        If myResult = True Then
-            addReport("")
-        Else
-            If stopTaskFlag = False Then
+            Me.Cursor = Cursors.Default
+            If myResult = True Then
                 addReport("")
-                addReport(" Fail (Line " & myRecord & ")")
             Else
-                stopTaskFlag = False
+                If stopTaskFlag = False Then
+                    addReport("")
+                    addReport(" Fail (Line " & myRecord & ")")
+                Else
+                    stopTaskFlag = False
+                End If
             End If
-        End If
 
-        file.Close()
+        End Using
         Return myResult
     End Function
 
@@ -629,8 +631,7 @@ Public Class Form1
                             While (responseGoodFlag = False)
                                 If inputBuffer(inputPointer) = 16 Then
                                     inputPointer = inputPointer + 1
-                                End If
-                                If inputBuffer(inputPointer) = 4 Then
+                                ElseIf inputBuffer(inputPointer) = 4 Then
                                     responseGoodFlag = True
                                 End If
                                 dataFromEcu(index) = inputBuffer(inputPointer)
@@ -807,12 +808,11 @@ Public Class Form1
                             inputPointer = inputPointer + 1
                             While (responseGoodFlag = False)
                                 ' A DLE is dropped and the byte after it is stored as data.
+                                ' Copying ends at the first byte 4 that no DLE escapes. That byte
+                                ' is stored too, so dataFromEcuLength counts it.
                                 If inputBuffer(inputPointer) = 16 Then
                                     inputPointer = inputPointer + 1
-                                End If
-                                ' Copying ends at the first byte 4 seen after unescaping. That
-                                ' byte is stored too, so dataFromEcuLength counts it.
-                                If inputBuffer(inputPointer) = 4 Then
+                                ElseIf inputBuffer(inputPointer) = 4 Then
                                     responseGoodFlag = True
                                 End If
                                 dataFromEcu(index) = inputBuffer(inputPointer)
@@ -905,6 +905,7 @@ Public Class Form1
             Else
                 Dim myByte As Byte
                 myByte = 0
+                response = False
             End If
         End If
         Return response
@@ -957,9 +958,8 @@ Public Class Form1
 
                 Dim i As Integer
                 ' The scan does not stop at a match, so startPointer lands after the last
-                ' occurrence of the pattern. A match ending on the last byte of the file falls
-                ' outside the loop range.
-                For i = 0 To arr.Length - myPattern.Length - 1
+                ' occurrence of the pattern. A file without the pattern fails the image load.
+                For i = 0 To arr.Length - myPattern.Length
                     Array.Copy(arr, i, myChunk, 0, myPattern.Length)
 
                     If myPattern.SequenceEqual(myChunk) Then
@@ -968,6 +968,7 @@ Public Class Form1
                         Debug.Print("---------->> Sequence Found! <<---------")
                     End If
                 Next
+                If myBool = False Then Return False
             End While
         End Using
         Using br As BinaryReader = New BinaryReader(finfo.OpenRead())

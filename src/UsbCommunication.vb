@@ -218,8 +218,8 @@ Module UsbCommunication
         If myDeviceDetected Then
 
             ' FrmMy must be set before this call, because its window handle receives device-change
-            ' notifications. If registration fails, the query-only handle is kept, no stream is
-            ' created, and True is still returned.
+            ' notifications. If registration fails, the query-only handle is closed and False is
+            ' returned.
             success = MyDeviceManagement.RegisterForDeviceNotifications(myDevicePathName, FrmMy.Handle, hidGuid, deviceNotificationHandle)
 
             ' Learn the capabilities of the device.
@@ -281,6 +281,11 @@ Module UsbCommunication
                     MyHid.FlushQueue(hidHandle)
 
                 End If
+
+            Else
+
+                myDeviceDetected = False
+                hidHandle.Close()
 
             End If
 
@@ -457,7 +462,7 @@ Module UsbCommunication
                         ' Stores the last index, not the count: a 65-byte report gives 64. A
                         ' report longer than 256 bytes makes CByte throw an OverflowException.
                         Form1.inputBufferLength = CByte(inputReportBuffer.Length - 1)
-                        bytesReadFlag = True
+                        bytesReadFlag = (waitForDataFlag = False)
                     Else
 
                         Debug.Print("NewExchangeInputAndOutputReports: Fail 3")
@@ -567,7 +572,7 @@ Module UsbCommunication
                             Form1.inputBuffer(i) = inputReportBuffer(i)
                         Next
                         Form1.inputBufferLength = CByte(inputReportBuffer.Length - 1)
-                        bytesReadFlag = True
+                        bytesReadFlag = (waitForDataFlag = False)
                     Else
 
                         CloseCommunications()

@@ -1,8 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The three update jobs, clicked on Form1's default instance, with the display stand-in attached
-''' and keeping its memories in this test's folder.
+''' The three update jobs, clicked on Form1's default instance, and the file and reply faults they
+''' rest on, with the display stand-in attached and keeping its memories in this test's folder.
 ''' </summary>
 Public Class UpdateTests
     Implements IDisposable
@@ -111,6 +111,70 @@ Public Class UpdateTests
         Assert.Equal(Records, File.ReadAllLines(Memory("records.hex")))
         Assert.Empty(File.ReadAllBytes(Memory("images.bin")))
         Assert.Contains("0x05 run: restarted in running mode", Unplug())
+    End Sub
+
+    <Fact>
+    Public Sub ImagesOnlyFindsTheImagesBreakOnlyWhereTheFileHasIt()
+        Attach()
+        Dim firmwareFile As String = Path.Combine(folder, "test.dashfw")
+        File.WriteAllText(firmwareFile, "-- Display Break --" & vbCrLf & String.Join(vbCrLf, Records) & vbCrLf)
+        Dim status As String = Click(Function(form) form.imagesOnlyButton)
+        Assert.Contains("Image File Error!", status)
+        Assert.DoesNotContain("Image Data Update Complete!", status)
+
+        ' The break as the file's last bytes: no image data follows it.
+        File.AppendAllText(firmwareFile, "-- Images Break --" & vbLf)
+        status = Click(Function(form) form.imagesOnlyButton)
+        Assert.Contains("Image Data Update Complete!", status)
+        Assert.Empty(File.ReadAllBytes(Memory("images.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareOnlyFailsOnAFileWithoutABreakLineAndDoesNotRunTheDisplay()
+        Attach("-b")
+        Dim firmwareFile As String = Path.Combine(folder, "test.dashfw")
+        File.WriteAllText(firmwareFile, String.Join(vbCrLf, Records) & vbCrLf & "-- Images Break --" & vbLf)
+        Dim status As String = Click(Function(form) form.displayFirmwareOnly)
+        Assert.Contains("Fail (Line 0)", status)
+        Assert.Empty(File.ReadAllLines(Memory("records.hex")))
+
+        File.WriteAllText(firmwareFile, "-- Display Break --" & vbCrLf & String.Join(vbCrLf, Records) & vbCrLf)
+        status = Click(Function(form) form.displayFirmwareOnly)
+        Assert.Contains("Fail (Line 3)", status)
+        Assert.DoesNotContain("Firmware Update Complete!", status)
+        Assert.Equal(Records, File.ReadAllLines(Memory("records.hex")))
+        Assert.DoesNotContain("0x05 run", Unplug())
+    End Sub
+
+    ''' <summary>
+    ''' The display is paused while a version command waits for its reply, through both exchange
+    ''' functions: each waits out the program's timeout and fails. The display then goes on, and
+    ''' its late reply ends the pending read before the next exchange.
+    ''' </summary>
+    <Fact>
+    Public Sub ExchangesFailWhenTheDisplayDoesNotAnswer()
+        Dim versionFrame As Byte() = {1, 16, 1, 33, 16, 16, 4}
+        Attach()
+        Dim form As Global.TelsaRio.Form1 = Global.TelsaRio.My.MyProject.Forms.Form1
+        form.Show()
+        Try
+            versionFrame.CopyTo(form.outputBuffer, 0)
+            form.outputBufferLength = CByte(versionFrame.Length)
+            For Each exchange As Func(Of Boolean) In {
+                    Function() Global.TelsaRio.UsbCommunication.NewExchangeInputAndOutputReports(versionFrame, CByte(versionFrame.Length - 1)),
+                    Function() Global.TelsaRio.UsbCommunication.ExchangeInputAndOutputReports()}
+                Assert.True(Global.TelsaRio.UsbCommunication.FindTheHid())
+                Process.Start("kill", "-STOP " & display.Id).WaitForExit()
+                Dim answered As Boolean = exchange()
+                Process.Start("kill", "-CONT " & display.Id).WaitForExit()
+                While Global.TelsaRio.UsbCommunication.waitForDataFlag
+                    Application.DoEvents()
+                End While
+                Assert.False(answered)
+            Next
+        Finally
+            Global.TelsaRio.My.MyProject.Forms.Form1 = Nothing
+        End Try
     End Sub
 
     <Fact>
