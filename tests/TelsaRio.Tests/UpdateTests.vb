@@ -15,14 +15,15 @@ Public Class UpdateTests
     Private Shared ReadOnly Images As Byte() = Enumerable.Range(0, 75).Select(Function(i) CByte(i Mod 17)).ToArray()
 
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "dash-test-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly firmwareFile As String = Path.Combine(folder, "test.dashfw")
     Private display As Process
 
     Public Sub New()
         Directory.CreateDirectory(folder)
-        Using firmwareFile As New FileStream(Path.Combine(folder, "test.dashfw"), FileMode.Create)
+        Using stream As New FileStream(firmwareFile, FileMode.Create)
             Dim header As String = "Dash firmware for the tests" & vbCrLf & "-- Display Break --" & vbCrLf & String.Join(vbCrLf, Records) & vbCrLf & "-- Images Break --" & vbLf
-            firmwareFile.Write(Text.Encoding.ASCII.GetBytes(header), 0, header.Length)
-            firmwareFile.Write(Images, 0, Images.Length)
+            stream.Write(Text.Encoding.ASCII.GetBytes(header), 0, header.Length)
+            stream.Write(Images, 0, Images.Length)
         End Using
     End Sub
 
@@ -61,7 +62,7 @@ Public Class UpdateTests
         form.Show()
         Try
             If chooseFile Then
-                form.firmwarePathBox.Text = Path.Combine(folder, "test.dashfw")
+                form.firmwarePathBox.Text = firmwareFile
             End If
             button(form).Visible = True
             button(form).PerformClick()
@@ -116,7 +117,6 @@ Public Class UpdateTests
     <Fact>
     Public Sub ImagesOnlyFindsTheImagesBreakOnlyWhereTheFileHasIt()
         Attach()
-        Dim firmwareFile As String = Path.Combine(folder, "test.dashfw")
         File.WriteAllText(firmwareFile, "-- Display Break --" & vbCrLf & String.Join(vbCrLf, Records) & vbCrLf)
         Dim status As String = Click(Function(form) form.imagesOnlyButton)
         Assert.Contains("Image File Error!", status)
@@ -132,7 +132,6 @@ Public Class UpdateTests
     <Fact>
     Public Sub FirmwareOnlyFailsOnAFileWithoutABreakLineAndDoesNotRunTheDisplay()
         Attach("-b")
-        Dim firmwareFile As String = Path.Combine(folder, "test.dashfw")
         File.WriteAllText(firmwareFile, String.Join(vbCrLf, Records) & vbCrLf & "-- Images Break --" & vbLf)
         Dim status As String = Click(Function(form) form.displayFirmwareOnly)
         Assert.Contains("Fail (Line 0)", status)
