@@ -623,15 +623,15 @@ Public Class Form1
                 If myResult = True Then
                     While (responseGoodFlag = False)
 
-                        If inputBuffer(inputPointer) = 1 Then
+                        If inputBuffer(inputPointer) = BOOT_SOH Then
 
 
                             index = 0
                             inputPointer = inputPointer + 1
                             While (responseGoodFlag = False)
-                                If inputBuffer(inputPointer) = 16 Then
+                                If inputBuffer(inputPointer) = BOOT_DLE Then
                                     inputPointer = inputPointer + 1
-                                ElseIf inputBuffer(inputPointer) = 4 Then
+                                ElseIf inputBuffer(inputPointer) = BOOT_EOT Then
                                     responseGoodFlag = True
                                 End If
                                 dataFromEcu(index) = inputBuffer(inputPointer)
@@ -803,16 +803,16 @@ Public Class Form1
                     While (responseGoodFlag = False)
                         ' The reply is located by scanning for the first SOH; bytes before it are
                         ' skipped.
-                        If inputBuffer(inputPointer) = 1 Then
+                        If inputBuffer(inputPointer) = BOOT_SOH Then
                             index = 0
                             inputPointer = inputPointer + 1
                             While (responseGoodFlag = False)
                                 ' A DLE is dropped and the byte after it is stored as data.
-                                ' Copying ends at the first byte 4 that no DLE escapes. That byte
+                                ' Copying ends at the first EOT that no DLE escapes. That byte
                                 ' is stored too, so dataFromEcuLength counts it.
-                                If inputBuffer(inputPointer) = 16 Then
+                                If inputBuffer(inputPointer) = BOOT_DLE Then
                                     inputPointer = inputPointer + 1
-                                ElseIf inputBuffer(inputPointer) = 4 Then
+                                ElseIf inputBuffer(inputPointer) = BOOT_EOT Then
                                     responseGoodFlag = True
                                 End If
                                 dataFromEcu(index) = inputBuffer(inputPointer)
