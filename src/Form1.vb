@@ -892,7 +892,7 @@ Public Class Form1
     End Sub
 
     Private Sub ProgressTimer_Tick(sender As Object, e As EventArgs) Handles ProgressTimer.Tick
-        addReport("." + "", False)
+        addReport(".", False)
     End Sub
 
     Private Function sfmBulkErase() As Boolean

@@ -263,7 +263,7 @@ Module UsbCommunication
                     ' will close the file handle.
 
                     If MyHid.Capabilities.InputReportByteLength > 0 Then
-                        Array.Resize(inputReportBuffer, CInt(MyHid.Capabilities.InputReportByteLength))
+                        Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
                         ' The stream takes the handle, so closing the stream closes the device
                         ' handle. Its buffer size equals one input report.
                         fileStreamdevicedata = New System.IO.FileStream(hidHandle, FileAccess.ReadWrite, inputReportBuffer.Length, False)
@@ -272,7 +272,7 @@ Module UsbCommunication
 
                     If MyHid.Capabilities.OutputReportByteLength > 0 Then
 
-                        Array.Resize(outputReportBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
+                        Array.Resize(outputReportBuffer, MyHid.Capabilities.OutputReportByteLength)
 
                     End If
 
@@ -377,7 +377,7 @@ Module UsbCommunication
 
             If (MyHid.Capabilities.OutputReportByteLength > 0) Then
 
-                Array.Resize(outputReportBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
+                Array.Resize(outputReportBuffer, MyHid.Capabilities.OutputReportByteLength)
 
                 ' The first byte of the output buffer is the report ID.
                 outputReportBuffer(0) = 0
@@ -432,7 +432,7 @@ Module UsbCommunication
                 If (MyHid.Capabilities.InputReportByteLength > 0) Then
 
                     ' Set the size of the Input report buffer.
-                    Array.Resize(inputReportBuffer, CInt(MyHid.Capabilities.InputReportByteLength))
+                    Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
 
                     ' Read a report from the device.
                     Dim result As IAsyncResult = Nothing
@@ -460,8 +460,9 @@ Module UsbCommunication
                             Form1.inputBuffer(i) = inputReportBuffer(i)
                         Next
                         ' Stores the last index, not the count: a 65-byte report gives 64. A
-                        ' report longer than 256 bytes makes CByte throw an OverflowException.
-                        Form1.inputBufferLength = CByte(inputReportBuffer.Length - 1)
+                        ' report longer than 256 bytes makes its conversion to Byte throw an
+                        ' OverflowException.
+                        Form1.inputBufferLength = inputReportBuffer.Length - 1
                         bytesReadFlag = (waitForDataFlag = False)
                     Else
 
@@ -501,7 +502,7 @@ Module UsbCommunication
 
             If (MyHid.Capabilities.OutputReportByteLength > 0) Then
 
-                Array.Resize(outputReportBuffer, CInt(MyHid.Capabilities.OutputReportByteLength))
+                Array.Resize(outputReportBuffer, MyHid.Capabilities.OutputReportByteLength)
 
                 ' The first byte of the output buffer is the report ID.
                 outputReportBuffer(0) = 0
@@ -552,7 +553,7 @@ Module UsbCommunication
                 If (MyHid.Capabilities.InputReportByteLength > 0) Then
 
                     ' Set the size of the Input report buffer.
-                    Array.Resize(inputReportBuffer, CInt(MyHid.Capabilities.InputReportByteLength))
+                    Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
 
                     ' Read a report from the device.
                     Dim result As IAsyncResult = Nothing
@@ -571,7 +572,7 @@ Module UsbCommunication
                         For i = 0 To inputReportBuffer.Length - 1
                             Form1.inputBuffer(i) = inputReportBuffer(i)
                         Next
-                        Form1.inputBufferLength = CByte(inputReportBuffer.Length - 1)
+                        Form1.inputBufferLength = inputReportBuffer.Length - 1
                         bytesReadFlag = (waitForDataFlag = False)
                     Else
 
