@@ -153,7 +153,6 @@ Public Class Form1
     Sub Delay(ByVal delayTimeInTenthsOfSeconds As Integer, Optional noTextFlag As Boolean = False)
         Debug.Print("------- >> Delay Start")
         DelayTimer.Interval = 100
-        Dim myFlag As Boolean = False
 
         DelayTimerCounter = 0
         DelayTimer.Enabled = True
@@ -275,7 +274,6 @@ Public Class Form1
     Private Function loadImages() As Boolean
         Dim myResult As Boolean = False
 
-        myResult = False
         myResult = findTheDisplay()
         ' The bulk erase is issued only when the display answered and reported normal or boot
         ' mode.
@@ -461,7 +459,6 @@ Public Class Form1
         Dim response As Boolean
         Dim myResult As Boolean
 
-        Dim dummyData(100) As Byte
 
         If filePath = "" Then
             MsgBox("Please select a file!", MsgBoxStyle.Critical, msgBoxTitle)
@@ -546,7 +543,6 @@ Public Class Form1
     Private Sub convertIntelData(ByVal x As String)
         Dim strLength As Integer
         Dim byteLength As Byte
-        Dim myByte As Byte
         strLength = x.Length - 1
         byteLength = 0
         For i = 1 To strLength Step 2
@@ -903,8 +899,6 @@ Public Class Form1
             If dataFromEcu(0) = BOOT_COMMAND_SFM_BULK_ERASE Then
                 response = True
             Else
-                Dim myByte As Byte
-                myByte = 0
                 response = False
             End If
         End If
@@ -932,7 +926,6 @@ Public Class Form1
     End Function
 
     Private Function sendImageFile(ByVal fileName) As Boolean
-        Dim myArray(256) As Char
         Dim startPointer As Integer
         Dim myBool As Boolean
         Dim myResult As Boolean
@@ -980,10 +973,7 @@ Public Class Form1
             myBool = False
             ProgressTimer.Enabled = True
             myResult = True
-            myBool = False
             sfmAddress = 0
-
-            Dim sfmAddressCount As Byte = 0
 
 
             While myBool = False

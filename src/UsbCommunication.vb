@@ -435,7 +435,6 @@ Module UsbCommunication
                     Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
 
                     ' Read a report from the device.
-                    Dim result As IAsyncResult = Nothing
                     ' GetInputReportData stops this timer when the read completes.
                     Form1.tmrReadTimeout.Start()
                     If fileStreamdevicedata.CanRead Then
@@ -556,7 +555,6 @@ Module UsbCommunication
                     Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
 
                     ' Read a report from the device.
-                    Dim result As IAsyncResult = Nothing
                     Form1.tmrReadTimeout.Start()
                     If fileStreamdevicedata.CanRead Then
                         waitForDataFlag = True
