@@ -945,7 +945,7 @@ Public Class Form1
             While myBool = False
                 Dim myPattern As Byte() = New Byte() {&H2D, &H2D, &H20, &H49, &H6D, &H61, &H67, &H65, &H73, &H20, &H42, &H72, &H65, &H61, &H6B, &H20, &H2D, &H2D, &HA}
 
-                ' {&H-- Images Break --}
+                ' "-- Images Break --" and LF
                 Dim myChunk As Byte() = New Byte(myPattern.Length - 1) {}
                 myBool = False
 
