@@ -49,7 +49,7 @@ Module UsbCommunication
 
     ' Access to files, devices, and I/O devices.
 
-    Private fileStreamdevicedata As FileStream
+    Private fileStreamDeviceData As FileStream
 
     Private hidUsage As String
     Private hidHandle As SafeFileHandle
@@ -71,7 +71,7 @@ Module UsbCommunication
 
     ''' <summary>
     ''' Returns True only for a device matching myVendorID and myProductID. On full success
-    ''' hidHandle is reopened for reading and writing, and it is wrapped in fileStreamdevicedata
+    ''' hidHandle is reopened for reading and writing, and it is wrapped in fileStreamDeviceData
     ''' when the device has input reports.
     ''' </summary>
     Function FindTheHid() As Boolean
@@ -266,7 +266,7 @@ Module UsbCommunication
                         Array.Resize(inputReportBuffer, MyHid.Capabilities.InputReportByteLength)
                         ' The stream takes the handle, so closing the stream closes the device
                         ' handle. Its buffer size equals one input report.
-                        fileStreamdevicedata = New System.IO.FileStream(hidHandle, FileAccess.ReadWrite, inputReportBuffer.Length, False)
+                        fileStreamDeviceData = New System.IO.FileStream(hidHandle, FileAccess.ReadWrite, inputReportBuffer.Length, False)
 
                     End If
 
@@ -360,7 +360,7 @@ Module UsbCommunication
     ''' Copies packetArray(0) to packetArray(arraySize) into report bytes 1 to arraySize + 1, after
     ''' report ID 0. For arraySize = 5, six bytes land in indexes 1 to 6 and zeros fill from index
     ''' 7. packetArray needs arraySize + 1 elements and the report at least arraySize + 2 bytes.
-    ''' Requires a successful FindTheHid, because hidHandle and fileStreamdevicedata are used
+    ''' Requires a successful FindTheHid, because hidHandle and fileStreamDeviceData are used
     ''' without Nothing checks.
     ''' </summary>
     Public Function NewExchangeInputAndOutputReports(ByVal packetArray As Byte(), ByVal arraySize As Byte, Optional ByVal doNotWaitForResponse As Boolean = False) As Boolean
@@ -392,8 +392,8 @@ Module UsbCommunication
                     outputReportBuffer(i) = 0
                 Next
 
-                If fileStreamdevicedata.CanWrite Then
-                    fileStreamdevicedata.Write(outputReportBuffer, 0, outputReportBuffer.Length)
+                If fileStreamDeviceData.CanWrite Then
+                    fileStreamDeviceData.Write(outputReportBuffer, 0, outputReportBuffer.Length)
                     ' Here the flag marks a completed write. It is reset before the read, so with
                     ' a read it reports the read instead.
                     bytesReadFlag = True
@@ -437,12 +437,12 @@ Module UsbCommunication
                     ' Read a report from the device.
                     ' GetInputReportData stops this timer when the read completes.
                     Form1.tmrReadTimeout.Start()
-                    If fileStreamdevicedata.CanRead Then
+                    If fileStreamDeviceData.CanRead Then
                         Debug.Print("New: sending data")
                         waitForDataFlag = True
                         ' The same buffer is passed as state, so the callback's EndRead fills this
                         ' array.
-                        fileStreamdevicedata.BeginRead(inputReportBuffer, 0, inputReportBuffer.Length, New AsyncCallback(AddressOf GetInputReportData), inputReportBuffer)
+                        fileStreamDeviceData.BeginRead(inputReportBuffer, 0, inputReportBuffer.Length, New AsyncCallback(AddressOf GetInputReportData), inputReportBuffer)
                         Form1.TimeoutTimer.Enabled = True
                         ' DoEvents keeps form messages and timers running. The loop ends when the
                         ' callback clears waitForDataFlag or when TimeoutTimer is disabled. If
@@ -518,8 +518,8 @@ Module UsbCommunication
 
                 ' Send a report to the device.
 
-                If fileStreamdevicedata.CanWrite Then
-                    fileStreamdevicedata.Write(outputReportBuffer, 0, outputReportBuffer.Length)
+                If fileStreamDeviceData.CanWrite Then
+                    fileStreamDeviceData.Write(outputReportBuffer, 0, outputReportBuffer.Length)
                     bytesReadFlag = True
                 Else
 
@@ -556,9 +556,9 @@ Module UsbCommunication
 
                     ' Read a report from the device.
                     Form1.tmrReadTimeout.Start()
-                    If fileStreamdevicedata.CanRead Then
+                    If fileStreamDeviceData.CanRead Then
                         waitForDataFlag = True
-                        fileStreamdevicedata.BeginRead(inputReportBuffer, 0, inputReportBuffer.Length, New AsyncCallback(AddressOf GetInputReportData), inputReportBuffer)
+                        fileStreamDeviceData.BeginRead(inputReportBuffer, 0, inputReportBuffer.Length, New AsyncCallback(AddressOf GetInputReportData), inputReportBuffer)
 
                         Form1.TimeoutTimer.Enabled = True
                         While (waitForDataFlag And Form1.TimeoutTimer.Enabled)
@@ -607,8 +607,8 @@ Module UsbCommunication
 
         ' Close open handles to the device.
 
-        If Not (fileStreamdevicedata Is Nothing) Then
-            fileStreamdevicedata.Close()
+        If Not (fileStreamDeviceData Is Nothing) Then
+            fileStreamDeviceData.Close()
         End If
         If Not (hidHandle Is Nothing) Then
             If Not (hidHandle.IsInvalid) Then
@@ -652,7 +652,7 @@ Module UsbCommunication
             ' Returns: True on success, false on failure.
             ' ***
 
-            fileStreamdevicedata.EndRead(ar)
+            fileStreamDeviceData.EndRead(ar)
 
             ' Stopped before the flag is cleared, so the wait loop never ends with this timer
             ' still running.
