@@ -158,9 +158,9 @@ Public Class UpdateTests
         form.Show()
         Try
             versionFrame.CopyTo(form.outputBuffer, 0)
-            form.outputBufferLength = CByte(versionFrame.Length)
+            form.outputBufferLength = versionFrame.Length
             For Each exchange As Func(Of Boolean) In {
-                    Function() Global.TelsaRio.UsbCommunication.NewExchangeInputAndOutputReports(versionFrame, CByte(versionFrame.Length - 1)),
+                    Function() Global.TelsaRio.UsbCommunication.NewExchangeInputAndOutputReports(versionFrame, versionFrame.Length - 1),
                     Function() Global.TelsaRio.UsbCommunication.ExchangeInputAndOutputReports()}
                 Assert.True(Global.TelsaRio.UsbCommunication.FindTheHid())
                 Process.Start("kill", "-STOP " & display.Id).WaitForExit()
